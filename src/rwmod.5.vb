@@ -27,7 +27,7 @@ Partial Module rwmod
         endi = Format(LOF(2) / ln, "0")
         If endi = 0 Then
             FileClose(2)
-            If FileLen(NetPath & openname) = 0 Then Kill(NetPath & openname)
+            If FileSystem.FileLen(NetPath & openname) = 0 Then Kill(NetPath & openname)
             Redim Part0(500)
             Redim parttemp0(500)
             Exit Sub

@@ -1,0 +1,3 @@
+Public Class ArcForm
+
+End Class

@@ -1,0 +1,3 @@
+Public Class setupform
+
+End Class
