@@ -1,5 +1,3 @@
-Imports Point.rwmod
-
 ' Closes a till's day as its screens do: loads the day takings, shows them, and posts the cash
 ' total to this month's ledger. Arguments: the data folder and the day-takings file name.
 Module Program

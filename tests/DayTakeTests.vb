@@ -1,6 +1,3 @@
-Imports Xunit
-Imports Point.rwmod
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class DayTakeTests

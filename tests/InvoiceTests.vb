@@ -1,6 +1,3 @@
-Imports Xunit
-Imports Point.rwmod
-
 Public Class InvoiceTests
     Sub New()
         NetPath = NewPath()

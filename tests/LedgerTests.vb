@@ -1,6 +1,3 @@
-Imports Xunit
-Imports Point.rwmod
-
 Public Class LedgerTests
     Sub New()
         NetPath = NewPath()

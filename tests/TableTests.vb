@@ -1,6 +1,3 @@
-Imports Xunit
-Imports Point.rwmod
-
 Public Class TableTests
     Sub New()
         NetPath = NewPath()
