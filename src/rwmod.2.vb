@@ -57,7 +57,7 @@ Partial Module rwmod
             endi = Val(openfile.Length) / ln
             Dim I As Integer
             With openfile
-                R = New IO.StreamReader(openfile)
+                R = New IO.StreamReader(openfile, RecEncoding)
                 Dim anarray(ln) As Char
                 For I = 1 To endi
                     R.ReadBlock(anarray, 0, ln)
@@ -118,7 +118,7 @@ ferror0:
         FileOpen(1, NetPath & prefix & "invbot.iv4", OpenMode.Random, OpenAccess.Default, OpenShare.LockReadWrite, IvbotLn)
         FileOpen(2, NetPath & prefix & "invbot2.iv4", OpenMode.Random, OpenAccess.Default, OpenShare.LockReadWrite, Ivbot2Ln)
         With openfile3
-            R = New IO.StreamReader(openfile3)
+            R = New IO.StreamReader(openfile3, RecEncoding)
             Dim anarray(IvTopLn) As Char
             CNT = 0
             ' ivcount is not reset, so matches are appended after entries already in IvAray0. That

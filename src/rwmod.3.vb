@@ -35,7 +35,7 @@ Partial Module rwmod
 		' while it is scanned.
 		fs = New System.IO.FileStream(NetPath & archivefile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
 		tmptot = CInt(Val(fs.Length) / ln)
-		readfile = New System.IO.StreamReader(fs)
+		readfile = New System.IO.StreamReader(fs, RecEncoding)
         Dim extend As Integer = 0
         ' ReadBlock fills indexes 0 to ln-1 and Mid$ counts from 1, so column 152 is index 151.
         ReDim bytesill(ln)
@@ -119,7 +119,7 @@ L0:
 		endi = 1
 		fs = New System.IO.FileStream(NetPath & archivefile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
 		endi = CInt(Val(fs.Length) / ln)
-		readfile = New System.IO.StreamReader(fs)
+		readfile = New System.IO.StreamReader(fs, RecEncoding)
 		tmptot = 0
         ReDim bytesill(ln)
         Dim extend As Integer = 0
@@ -222,7 +222,7 @@ L0:
         endi = 1
         fs = New System.IO.FileStream(NetPath & archivefile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
         endi = CInt(Val(fs.Length) / ln)
-        readfile = New System.IO.StreamReader(fs)
+        readfile = New System.IO.StreamReader(fs, RecEncoding)
         tmptot = 0
         ReDim bytesill(ln)
         For I = 1 To endi

@@ -31,7 +31,7 @@ Partial Module rwmod
             Exit Sub
         End If
 
-        Dim ast As StreamReader = New StreamReader(fst)
+        Dim ast As StreamReader = New StreamReader(fst, RecEncoding)
         ' The buffer holds postopln + 1 chars, and ReadBlock fills only the first postopln. Mid
         ' positions below are 1-based.
         Dim IvTopRec11(postopln) As Char
@@ -246,7 +246,7 @@ lock:
         endi = Val(fs.Length) / ln
 
 
-        Dim sr As StreamReader = New StreamReader(fs)
+        Dim sr As StreamReader = New StreamReader(fs, RecEncoding)
         Dim IvTopRec11(ln) As Char
 
         Dim daysinmonth As Double

@@ -42,7 +42,7 @@ Partial Module rwmod
         Redim Part0(filelen + 500)
         Redim parttemp0(filelen + 500)
         'copy data into array
-        Dim sr As New IO.StreamReader(vfile)
+        Dim sr As New IO.StreamReader(vfile, RecEncoding)
         Dim chrStr(ln) As Char
         Dim I As Integer
         For I = 1 To filelen

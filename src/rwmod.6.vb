@@ -285,5 +285,8 @@ Partial Public Module rwmod
     Public Ivbot2Ln As Integer = Len(strivbot20)
     Public postopln As Integer = Len(PosTop0)
     Public RCln As Integer = Len(LEDrec0)
+    ' The code page that FilePut and FileGet keep strings in; the routines that read records as
+    ' text decode them with it, so an accented letter reads back as it was written.
+    Public RecEncoding As Text.Encoding = Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage)
 
 End Module

@@ -68,8 +68,8 @@ Public Class ArchiveTests
 
     <Fact>
     Public Sub ListsArchivedSalesWithPaidAndPartPaidTotals()
-        PutRecs("1226-top1.arc", Top("ACME", "P", 100, cashout:=20), Top("BOB", "N", 50, partpaid:=10))
-        Assert.Equal("ACME,BOB", Listed("", 0, 0, 0, 0))
+        PutRecs("1226-top1.arc", Top("ACMÉ", "P", 100, cashout:=20), Top("BOB", "N", 50, partpaid:=10))
+        Assert.Equal("ACMÉ,BOB", Listed("", 0, 0, 0, 0))
         Assert.Equal(150D, arctot)
         Assert.Equal(90D, archpaid)
         Assert.Equal(40D, archNPaid)

@@ -23,9 +23,9 @@ Public Class InvoiceTests
 
     <Fact>
     Public Sub ListsInvoicesWithTotalsAndOverdueTag()
-        PutRecs("invtop.iv4", Inv("ACME", "N", 100, 40), Inv("BOB", "P", 50), Inv("CAT", "L", 30, day:="10"))
+        PutRecs("invtop.iv4", Inv("ACMÉ", "N", 100, 40), Inv("BOB", "P", 50), Inv("CAT", "L", 30, day:="10"))
         listtot = 0 : listpaid = 0 : listNPaid = 0
-        Assert.Equal("ACME,BOB,CAT", Listed("", 0, 0, "", 0))
+        Assert.Equal("ACMÉ,BOB,CAT", Listed("", 0, 0, "", 0))
         Assert.Equal("2", IvAray0(2).recordnum0.Trim)
         Assert.Equal(180D, listtot)
         Assert.Equal(90D, listpaid)

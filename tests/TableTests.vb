@@ -21,11 +21,12 @@ Public Class TableTests
 
     <Fact>
     Public Sub LoadsStockWithRetailNormalised()
-        IO.File.WriteAllText(NetPath & "stock.dat", PartRec("P1", " 12.5") & PartRec("P2", "3.14159"))
+        ' Written in the single-byte code page that FilePut uses.
+        IO.File.WriteAllText(NetPath & "stock.dat", PartRec("P1", " 12.5") & PartRec("PÉ2", "3.14159"), Text.Encoding.GetEncoding(1252))
         Dim endi As Integer
         LOADpartFile("stock.dat", endi, 416)
         Assert.Equal(2, endi)
-        Assert.Equal("P2", Trim(Part0(2).partnum0))
+        Assert.Equal("PÉ2", Trim(Part0(2).partnum0))
         Assert.Equal("2", Part0(2).recordNum0)
         Assert.Equal("00012.50", Part0(1).Retail0)
         Assert.Equal("00003.1416", Part0(2).Retail0)
