@@ -77,6 +77,7 @@ L0:
 			extn = extn + 1
 			If extn = 6 Then
 				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+					extn = 0
 					Resume
 				End If
 			Else
@@ -174,6 +175,7 @@ L0:
 			extn = extn + 1
 			If extn = 6 Then
 				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+					extn = 0
 					Resume
 				End If
 			Else
@@ -261,6 +263,7 @@ L0:
             extn = extn + 1
             If extn = 6 Then
                 If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                    extn = 0
                     Resume
                 End If
             Else

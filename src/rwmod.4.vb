@@ -195,6 +195,7 @@ lock:
             Count = Count + 1
             If Count = 6 Then
                 If MsgBox("The Archive file is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                    Count = 0
                     Resume
                 End If
             Else
@@ -304,6 +305,7 @@ lock:
             TotRecords = TotRecords + 1
             If TotRecords = 6 Then
                 If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                    TotRecords = 0
                     Resume
                 End If
             Else
@@ -396,6 +398,7 @@ lock:
             Count = Count + 1
             If Count = 6 Then
                 If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                    Count = 0
                     Resume
                 End If
             Else
@@ -487,6 +490,7 @@ lock:
             Count = Count + 1
             If Count = 6 Then
                 If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                    Count = 0
                     Resume
                 End If
             Else
