@@ -217,10 +217,11 @@ L0:
             Exit Sub
         End If ''----end add on if no file return
         FileClose(2)
+        ' toparay0 takes one entry for each matching line, so it is sized from the number of -bot
+        ' lines, plus 10.
+        ReDim toparay0(endi + 10)
         FileOpen(1, NetPath & NameDate & "-top" & Till & ".arc", OpenMode.Random, , OpenShare.LockReadWrite, postopln)
         endi = CInt(Format(LOF(1) / postopln, "0"))
-        ' toparay0 is sized from the number of -top records, plus 10.
-        ReDim toparay0(endi + 10)
         endi = 1
         fs = New System.IO.FileStream(NetPath & archivefile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
         endi = CInt(Val(fs.Length) / ln)
