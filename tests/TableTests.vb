@@ -21,7 +21,7 @@ Public Class TableTests
 
     <Fact>
     Public Sub LoadsStockWithRetailNormalised()
-        ' Written in the single-byte code page that FilePut uses.
+        ' Written in code page 1252, as FilePut writes it here.
         IO.File.WriteAllText(NetPath & "stock.dat", PartRec("P1", " 12.5") & PartRec("PÉ2", "3.14159"), Text.Encoding.GetEncoding(1252))
         Dim endi As Integer
         LOADpartFile("stock.dat", endi, 416)
