@@ -82,7 +82,7 @@ ferror0:
             Threading.Thread.Sleep(1000)
             errcount += 1
             If errcount = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.SystemModal Or MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo, "File Locked") = MsgBoxResult.Retry Then errcount = 0 : Resume
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.SystemModal Or MsgBoxStyle.RetryCancel, "File Locked") = MsgBoxResult.Retry Then errcount = 0 : Resume
             Else
                 Resume
             End If
@@ -266,7 +266,7 @@ L1:
             Threading.Thread.Sleep(1000)
             errcount += 1
             If errcount = 6 Then
-                If MsgBox("book " & prefix & Str(I) & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.SystemModal Or MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo, "saveone error") = MsgBoxResult.Retry Then errcount = 0 : Resume
+                If MsgBox("book " & prefix & Str(I) & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.SystemModal Or MsgBoxStyle.RetryCancel, "saveone error") = MsgBoxResult.Retry Then errcount = 0 : Resume
             Else
                 Resume
             End If

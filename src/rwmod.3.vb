@@ -76,7 +76,7 @@ L0:
 			System.Threading.Thread.Sleep(1000)
 			extn = extn + 1
 			If extn = 6 Then
-				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
 					extn = 0
 					Resume
 				End If
@@ -174,7 +174,7 @@ L0:
 			System.Threading.Thread.Sleep(1000)
 			extn = extn + 1
 			If extn = 6 Then
-				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
 					extn = 0
 					Resume
 				End If
@@ -263,7 +263,7 @@ L0:
             System.Threading.Thread.Sleep(1000)
             extn = extn + 1
             If extn = 6 Then
-                If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
                     extn = 0
                     Resume
                 End If

@@ -194,7 +194,7 @@ lock:
             System.Threading.Thread.Sleep(1000)
             Count = Count + 1
             If Count = 6 Then
-                If MsgBox("The Archive file is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                If MsgBox("The Archive file is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
                     Count = 0
                     Resume
                 End If
@@ -304,7 +304,7 @@ lock:
             ' TotRecords serves only as the retry counter in this routine.
             TotRecords = TotRecords + 1
             If TotRecords = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
                     TotRecords = 0
                     Resume
                 End If
@@ -397,7 +397,7 @@ lock:
             System.Threading.Thread.Sleep(1000)
             Count = Count + 1
             If Count = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
                     Count = 0
                     Resume
                 End If
@@ -489,7 +489,7 @@ lock:
             System.Threading.Thread.Sleep(1000)
             Count = Count + 1
             If Count = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.OkCancel + MsgBoxStyle.YesNo + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
                     Count = 0
                     Resume
                 End If

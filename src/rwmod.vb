@@ -170,13 +170,12 @@ Partial Module rwmod
         Exit Sub
 ErrorHandler:
         ' On a lock error it waits one second and retries the failing statement. After the sixth
-        ' failure it asks the user. Style 5 + 4096 is Retry/Cancel as a system-modal box, and 4
-        ' means Retry was picked, which restarts the count.
+        ' failure it asks the user, and Retry restarts the count.
         If Err.Number = 70 Or Err.Number = 75 Then
             System.Threading.Thread.Sleep(1000)
             tries = tries + 1
             If tries = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), 5 + 4096, "File locked") = 4 Then
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
                     tries = 0
                     Resume
                 End If
