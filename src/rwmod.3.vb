@@ -6,14 +6,14 @@ Partial Module rwmod
 	''' posBot0.posItem0, starting at index 1. Fields run to column 160, so ln must be at least 160.
 	''' </summary>
 	Public Sub getArchiveBotLines(ByVal NameDate As String, ByVal recnum As Integer, ByVal Till As String, ByVal ln As Integer)
-		Dim extn As Integer
+		Dim errcount As Integer
 		Dim tmptot As Integer
 		Dim archivefile As String
         Dim readfile As System.IO.StreamReader
 		Dim fs As System.IO.FileStream
-        Dim bytesill() As Char ''Increased the Dimension by 1.
+        Dim tmprec() As Char ''Increased the Dimension by 1.
 		archivefile = NameDate & "-bot" & Till & ".arc"
-		extn = 0
+		errcount = 0
 		On Error GoTo L0
 
 		' The random-mode open only counts records; an empty archive is deleted and the sub
@@ -38,32 +38,32 @@ Partial Module rwmod
 		readfile = New System.IO.StreamReader(fs, RecEncoding)
         Dim extend As Integer = 0
         ' ReadBlock fills indexes 0 to ln-1 and Mid$ counts from 1, so column 152 is index 151.
-        ReDim bytesill(ln)
+        ReDim tmprec(ln)
         For I = 1 To tmptot
-            readfile.ReadBlock(bytesill, 0, ln)
-            If Val(Mid$(bytesill, 152, 7)) = recnum Then
+            readfile.ReadBlock(tmprec, 0, ln)
+            If Val(Mid$(tmprec, 152, 7)) = recnum Then
                 extend += 1
-                posBot0.posItem0(extend).recordNum0 = Mid$(bytesill, 1, 5)
-                posBot0.posItem0(extend).FileName0 = Mid$(bytesill, 6, 8)
-                posBot0.posItem0(extend).Qty0 = Mid$(bytesill, 14, 6)
-                posBot0.posItem0(extend).partnum0 = Mid$(bytesill, 20, 15)
-                posBot0.posItem0(extend).partname0 = Mid$(bytesill, 35, 45)
-                posBot0.posItem0(extend).Points0 = Mid$(bytesill, 80, 1)
-                posBot0.posItem0(extend).cost0 = Mid$(bytesill, 81, 10)
-                posBot0.posItem0(extend).tax0 = Mid$(bytesill, 91, 4)
-                posBot0.posItem0(extend).Sell0 = Mid$(bytesill, 95, 10)
-                posBot0.posItem0(extend).Retail0 = Mid$(bytesill, 105, 10)
-                posBot0.posItem0(extend).Bulk0 = Mid$(bytesill, 115, 10)
-                posBot0.posItem0(extend).Trade0 = Mid$(bytesill, 125, 10)
-                posBot0.posItem0(extend).Wholesale0 = Mid$(bytesill, 135, 10)
-                posBot0.posItem0(extend).TaxBeforMarkup0 = Mid$(bytesill, 145, 1)
-                posBot0.posItem0(extend).linkQty0 = Mid$(bytesill, 146, 6)
-                posBot0.posItem0(extend).posInvRecnum0 = Mid$(bytesill, 152, 7)
-                posBot0.posItem0(extend).spare0 = Mid$(bytesill, 159, 2)
+                posBot0.posItem0(extend).recordNum0 = Mid$(tmprec, 1, 5)
+                posBot0.posItem0(extend).FileName0 = Mid$(tmprec, 6, 8)
+                posBot0.posItem0(extend).Qty0 = Mid$(tmprec, 14, 6)
+                posBot0.posItem0(extend).partnum0 = Mid$(tmprec, 20, 15)
+                posBot0.posItem0(extend).partname0 = Mid$(tmprec, 35, 45)
+                posBot0.posItem0(extend).Points0 = Mid$(tmprec, 80, 1)
+                posBot0.posItem0(extend).cost0 = Mid$(tmprec, 81, 10)
+                posBot0.posItem0(extend).tax0 = Mid$(tmprec, 91, 4)
+                posBot0.posItem0(extend).Sell0 = Mid$(tmprec, 95, 10)
+                posBot0.posItem0(extend).Retail0 = Mid$(tmprec, 105, 10)
+                posBot0.posItem0(extend).Bulk0 = Mid$(tmprec, 115, 10)
+                posBot0.posItem0(extend).Trade0 = Mid$(tmprec, 125, 10)
+                posBot0.posItem0(extend).Wholesale0 = Mid$(tmprec, 135, 10)
+                posBot0.posItem0(extend).TaxBeforMarkup0 = Mid$(tmprec, 145, 1)
+                posBot0.posItem0(extend).linkQty0 = Mid$(tmprec, 146, 6)
+                posBot0.posItem0(extend).posInvRecnum0 = Mid$(tmprec, 152, 7)
+                posBot0.posItem0(extend).spare0 = Mid$(tmprec, 159, 2)
             End If
             ' Stopping at the first larger record number relies on lines being stored in ascending
             ' record-number order.
-            If Val(Mid$(bytesill, 152, 7)) > recnum Then Exit For
+            If Val(Mid$(tmprec, 152, 7)) > recnum Then Exit For
         Next I
 		readfile = Nothing
 		tmptot = extend
@@ -74,10 +74,10 @@ Partial Module rwmod
 L0: 
 		If Err.Number = 70 Or Err.Number = 75 Then ''70 permission denied ,75 path file access error
 			System.Threading.Thread.Sleep(1000)
-			extn = extn + 1
-			If extn = 6 Then
+			errcount = errcount + 1
+			If errcount = 6 Then
 				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
-					extn = 0
+					errcount = 0
 					Resume
 				End If
 			Else
@@ -97,14 +97,14 @@ L0:
 	''' count in endi.
 	''' </summary>
 	Public Sub saleslistArchiveload(ByVal NameDate As String, ByRef endi As Integer, ByVal Till As String, ByVal ln As Integer)
-		Dim extn As Integer
+		Dim errcount As Integer
         Dim tmptot As Integer
         Dim readfile As System.IO.StreamReader
         Dim archivefile As String
         Dim fs As System.IO.FileStream
-        Dim bytesill() As Char ''Increased the Dimension by 1.
+        Dim tmprec() As Char ''Increased the Dimension by 1.
         archivefile = NameDate & "-bot" & Till & ".arc"
-		extn = 0
+		errcount = 0
 		On Error GoTo L0
 
 		FileOpen(2, NetPath & archivefile, OpenMode.Random, , OpenShare.LockReadWrite, ln)
@@ -122,36 +122,36 @@ L0:
 		endi = CInt(Val(fs.Length) / ln)
 		readfile = New System.IO.StreamReader(fs, RecEncoding)
 		tmptot = 0
-        ReDim bytesill(ln)
+        ReDim tmprec(ln)
         Dim extend As Integer = 0
-        Dim extArchive As Integer
+        Dim recnum As Integer
         For I = 1 To endi
-            readfile.ReadBlock(bytesill, 0, ln)
+            readfile.ReadBlock(tmprec, 0, ln)
             ' The line's record number is the index into ivtaged, so ivtaged must cover every
             ' record number in the file.
-            extArchive = CInt(Val(Mid$(bytesill, 152, 7))) ''get actuall parch0 record num
-            If Mid$(ivtaged(extArchive), 1, 1) = "1" Then ''finds items that have been Voided and zero as well as credit
+            recnum = CInt(Val(Mid$(tmprec, 152, 7))) ''record number of the line's sale
+            If Mid$(ivtaged(recnum), 1, 1) = "1" Then ''finds items that have been Voided and zero as well as credit
                 tmptot = tmptot + 1
-                parch0(tmptot).recordNum0 = Mid$(bytesill, 1, 5)
-                parch0(tmptot).FileName0 = Mid$(bytesill, 6, 8)
-                parch0(tmptot).Qty0 = Mid$(bytesill, 14, 6)
-                parch0(tmptot).partnum0 = Mid$(bytesill, 20, 15)
-                parch0(tmptot).partname0 = Mid$(bytesill, 35, 45)
-                parch0(tmptot).Points0 = Mid$(bytesill, 80, 1)
-                parch0(tmptot).cost0 = Mid$(bytesill, 81, 10)
-                parch0(tmptot).tax0 = Mid$(bytesill, 91, 4)
-                parch0(tmptot).Sell0 = Mid$(bytesill, 95, 10)
+                parch0(tmptot).recordNum0 = Mid$(tmprec, 1, 5)
+                parch0(tmptot).FileName0 = Mid$(tmprec, 6, 8)
+                parch0(tmptot).Qty0 = Mid$(tmprec, 14, 6)
+                parch0(tmptot).partnum0 = Mid$(tmprec, 20, 15)
+                parch0(tmptot).partname0 = Mid$(tmprec, 35, 45)
+                parch0(tmptot).Points0 = Mid$(tmprec, 80, 1)
+                parch0(tmptot).cost0 = Mid$(tmprec, 81, 10)
+                parch0(tmptot).tax0 = Mid$(tmprec, 91, 4)
+                parch0(tmptot).Sell0 = Mid$(tmprec, 95, 10)
                 ' Retail comes from ivtaged characters 2-9, not from the archive line.
-                parch0(tmptot).Retail0 = Mid$(ivtaged(extArchive), 2, 8)
-                parch0(tmptot).Bulk0 = Mid$(bytesill, 115, 10)
-                parch0(tmptot).Trade0 = Mid$(bytesill, 125, 10)
-                parch0(tmptot).Wholesale0 = Mid$(bytesill, 135, 10)
-                parch0(tmptot).TaxBeforMarkup0 = Mid$(bytesill, 145, 1)
+                parch0(tmptot).Retail0 = Mid$(ivtaged(recnum), 2, 8)
+                parch0(tmptot).Bulk0 = Mid$(tmprec, 115, 10)
+                parch0(tmptot).Trade0 = Mid$(tmprec, 125, 10)
+                parch0(tmptot).Wholesale0 = Mid$(tmprec, 135, 10)
+                parch0(tmptot).TaxBeforMarkup0 = Mid$(tmprec, 145, 1)
                 ' linkQty0 is replaced with this line's position in parch0, e.g. the 12th loaded
                 ' line gets "000012".
                 parch0(tmptot).linkQty0 = Format(tmptot, "000000") ''Record number in this parch0
-                parch0(tmptot).posInvRecnum0 = Mid$(bytesill, 152, 7) ''Record number in posInvDir080n
-                parch0(tmptot).spare0 = Mid$(bytesill, 159, 2)
+                parch0(tmptot).posInvRecnum0 = Mid$(tmprec, 152, 7) ''Record number in posInvDir080n
+                parch0(tmptot).spare0 = Mid$(tmprec, 159, 2)
             End If
             ' The label is refreshed once per 100 lines read, whether or not they were loaded.
             extend += 1
@@ -172,10 +172,10 @@ L0:
 L0: 
 		If Err.Number = 70 Or Err.Number = 75 Then ''70 permission denied ,75 path file access error
 			System.Threading.Thread.Sleep(1000)
-			extn = extn + 1
-			If extn = 6 Then
+			errcount = errcount + 1
+			If errcount = 6 Then
 				If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
-					extn = 0
+					errcount = 0
 					Resume
 				End If
 			Else
@@ -196,14 +196,14 @@ L0:
 	''' here, so the caller must zero them first.
 	''' </summary>
 	Public Sub findPartArchive(ByVal NameDate As String, ByRef endi As Integer, ByVal findtext As String, ByVal Till As String, ByVal ln As Integer)
-		Dim extn As Integer
+		Dim errcount As Integer
         Dim tmptot As Integer
         Dim readfile As System.IO.StreamReader
         Dim archivefile As String
         Dim fs As System.IO.FileStream
-        Dim bytesill() As Char
+        Dim tmprec() As Char
         archivefile = NameDate & "-bot" & Till & ".arc"
-        extn = 0
+        errcount = 0
         On Error GoTo L0
 
 
@@ -227,13 +227,13 @@ L0:
         endi = CInt(Val(fs.Length) / ln)
         readfile = New System.IO.StreamReader(fs, RecEncoding)
         tmptot = 0
-        ReDim bytesill(ln)
+        ReDim tmprec(ln)
         For I = 1 To endi
-            readfile.ReadBlock(bytesill, 0, ln)
-            If UCase(Trim(Mid$(bytesill, 20, 15))) = UCase(Trim(findtext)) Then
+            readfile.ReadBlock(tmprec, 0, ln)
+            If UCase(Trim(Mid$(tmprec, 20, 15))) = UCase(Trim(findtext)) Then
                 tmptot = tmptot + 1
                 ' Column 152 holds the 1-based record number of the sale in the -top file.
-                FileGet(1, toparay0(tmptot), Val(Mid$(bytesill, 152, 7)))
+                FileGet(1, toparay0(tmptot), Val(Mid$(tmprec, 152, 7)))
                 arctot = arctot + CDec(Val(toparay0(tmptot).total0)) ''calc toall of all items with a link
                 archcost = archcost + CDec(Val(toparay0(tmptot).cost0))
                 If toparay0(tmptot).Stat0 = "P" Then
@@ -261,10 +261,10 @@ L0:
 L0:
         If Err.Number = 70 Or Err.Number = 75 Then ''70 permission denied ,75 path file access error
             System.Threading.Thread.Sleep(1000)
-            extn = extn + 1
-            If extn = 6 Then
+            errcount = errcount + 1
+            If errcount = 6 Then
                 If MsgBox(archivefile & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
-                    extn = 0
+                    errcount = 0
                     Resume
                 End If
             Else
