@@ -107,7 +107,7 @@ ferror0:
         End If
         openfile3 = New FileStream(NetPath & prefix & "invtop.iv4", FileMode.Open, FileAccess.Read, FileShare.ReadWrite, IvTopLn)
         endi = Val(openfile3.Length) / IvTopLn
-        Dim mangle As Double
+        Dim dueday As Double
         If endi = 0 Then
             If Not openfile3 Is Nothing Then openfile3.Close()
             Exit Sub
@@ -244,14 +244,14 @@ nray:
                     ' The due date is turned into a day number using 360-day years and 30-day
                     ' months, with term0 added in days. For example, month 3, day 10 and term 30
                     ' give year*360 + 90 + 30 + 11.
-                    mangle = (Val(IvAray0(ivcount).IYear0) * 360) + (Val(IvAray0(ivcount).IMonth0) * 30) + Val(IvAray0(ivcount).term0)
+                    dueday = (Val(IvAray0(ivcount).IYear0) * 360) + (Val(IvAray0(ivcount).IMonth0) * 30) + Val(IvAray0(ivcount).term0)
                     ' When md0 is "M", a fixed 31 days is added instead of the invoice day plus
                     ' one.
-                    If IvAray0(ivcount).md0 = "M" Then mangle = mangle + 30 + 1 Else mangle = mangle + Val(IvAray0(ivcount).IDay0) + 1
+                    If IvAray0(ivcount).md0 = "M" Then dueday = dueday + 30 + 1 Else dueday = dueday + Val(IvAray0(ivcount).IDay0) + 1
                     ' For statuses N, L and H the header's hire tag is replaced: "O" when
                     ' todaynumber has reached the due number, otherwise blank. Other statuses keep
                     ' the character read from position 489.
-                    If todaynumber >= mangle Then IvAray0(ivcount).hiretag0 = "O" Else IvAray0(ivcount).hiretag0 = " "
+                    If todaynumber >= dueday Then IvAray0(ivcount).hiretag0 = "O" Else IvAray0(ivcount).hiretag0 = " "
                 End If
             Next
             R = Nothing

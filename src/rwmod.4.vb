@@ -216,10 +216,10 @@ lock:
 
         Dim status As String
 
-        Dim Count As Integer
-        Dim po As Integer
+        Dim actnum As Integer
+        Dim linkedactnum As Integer
         Dim recNo As Integer
-        Dim TotRecords As Integer = 0
+        Dim errcount As Integer = 0
 
         On Error GoTo lock
 
@@ -250,7 +250,7 @@ lock:
         Dim sr As StreamReader = New StreamReader(fs, RecEncoding)
         Dim IvTopRec11(ln) As Char
 
-        Dim daysinmonth As Double
+        Dim dueday As Double
 
 
         For recNo = 1 To endi
@@ -260,28 +260,28 @@ lock:
             If status = "N" Or status = "L" Or status = "H" Then
 
 
-                Count = Val(Mid(IvTopRec11, 16, 5))
-                po = Val(Mid(IvTopRec11, 21, 5))
+                actnum = Val(Mid(IvTopRec11, 16, 5))
+                linkedactnum = Val(Mid(IvTopRec11, 21, 5))
 
                 ' An invoice counts when either the field at 16 or the field at 21 matches
                 ' custrecnum.
-                If Count = custrecnum Or po = custrecnum Then
+                If actnum = custrecnum Or linkedactnum = custrecnum Then
 
                     ' Due date on a 360-day scale: year*360 + month*30 + day, plus the terms. For
                     ' example, year 2024, month 3, day 15 with 14-day terms gives 728640 + 90 + 15
                     ' + 14 = 728759. todaynumber must use the same scale for the comparison to
                     ' hold.
-                    daysinmonth = (Val(Mid(IvTopRec11, 319, 4)) * 360) + (Val(Mid(IvTopRec11, 317, 2)) * 30) + Val(Mid(IvTopRec11, 311, 2))
+                    dueday = (Val(Mid(IvTopRec11, 319, 4)) * 360) + (Val(Mid(IvTopRec11, 317, 2)) * 30) + Val(Mid(IvTopRec11, 311, 2))
 
                     ' Terms "M" adds a flat 30 days; any other terms read a day count from
                     ' positions 315-316.
                     If Mid(IvTopRec11, 314, 1) = "M" Then
-                        daysinmonth = daysinmonth + 30
+                        dueday = dueday + 30
                     Else
-                        daysinmonth = daysinmonth + Val(Mid(IvTopRec11, 315, 2))
+                        dueday = dueday + Val(Mid(IvTopRec11, 315, 2))
                     End If
 
-                    If todaynumber > daysinmonth Then
+                    If todaynumber > dueday Then
                         ' Due and overDue are never zeroed here, so the caller must clear them
                         ' before each customer's total.
                         overDue(0) = overDue(0) + CDec(Val(Mid(IvTopRec11, 409, 11)) - Val(Mid(IvTopRec11, 420, 10)))
@@ -301,11 +301,10 @@ lock:
 
         If Err.Number = 70 Or Err.Number = 75 Then
             System.Threading.Thread.Sleep(1000)
-            ' TotRecords serves only as the retry counter in this routine.
-            TotRecords = TotRecords + 1
-            If TotRecords = 6 Then
+            errcount = errcount + 1
+            If errcount = 6 Then
                 If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel + MsgBoxStyle.SystemModal, "File locked") = MsgBoxResult.Retry Then
-                    TotRecords = 0
+                    errcount = 0
                     Resume
                 End If
             Else
