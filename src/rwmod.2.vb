@@ -38,8 +38,8 @@ Partial Module rwmod
         LEDrec0.reconDate0 = Space(10)
         LEDrec0.AcctSuppNum0 = "00000"
         LEDrec0.spare0 = " "
-        Dim lastname$ = filedate0 & ".LG6"
-        saveone(lastname, 0, 0, 15, RCln)
+        Dim openname$ = filedate0 & ".LG6"
+        saveone(openname, 0, 0, 15, RCln)
     End Sub
     Public Sub FindEmptyLedRec(ByVal openname As String, ByRef endi As Integer, ByRef rcnum As Integer, ByVal ln As Integer)
         Dim errcount = 0
@@ -54,7 +54,7 @@ Partial Module rwmod
             Exit Sub
         Else
             openfile = New FileStream(NetPath & openname, FileMode.Open, FileAccess.Read, FileShare.ReadWrite, ln)
-            endi = Val(openfile.Length) / ln
+            endi = openfile.Length / ln
             Dim I As Integer
             With openfile
                 R = New IO.StreamReader(openfile, RecEncoding)
@@ -100,13 +100,12 @@ ferror0:
         Dim endi As Integer
         Dim errcount = 0
         On Error GoTo L1
-        Dim YY = File.Exists(NetPath & prefix & "invtop.iv4")
-        If YY = False Then
+        If File.Exists(NetPath & prefix & "invtop.iv4") = False Then
             endi = 0
             Exit Sub
         End If
         openfile3 = New FileStream(NetPath & prefix & "invtop.iv4", FileMode.Open, FileAccess.Read, FileShare.ReadWrite, IvTopLn)
-        endi = Val(openfile3.Length) / IvTopLn
+        endi = openfile3.Length / IvTopLn
         Dim dueday As Double
         If endi = 0 Then
             If Not openfile3 Is Nothing Then openfile3.Close()

@@ -34,7 +34,7 @@ Partial Module rwmod
 		' FileShare.ReadWrite lets other processes keep the file open for reading and writing
 		' while it is scanned.
 		fs = New System.IO.FileStream(NetPath & archivefile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
-		tmptot = CInt(Val(fs.Length) / ln)
+		tmptot = CInt(fs.Length / ln)
 		readfile = New System.IO.StreamReader(fs, RecEncoding)
         Dim extend As Integer = 0
         ' ReadBlock fills indexes 0 to ln-1 and Mid$ counts from 1, so column 152 is index 151.
@@ -119,7 +119,7 @@ L0:
 		FileClose(2)
 		endi = 1
 		fs = New System.IO.FileStream(NetPath & archivefile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
-		endi = CInt(Val(fs.Length) / ln)
+		endi = CInt(fs.Length / ln)
 		readfile = New System.IO.StreamReader(fs, RecEncoding)
 		tmptot = 0
         ReDim tmprec(ln)
@@ -224,7 +224,7 @@ L0:
         endi = CInt(Format(LOF(1) / postopln, "0"))
         endi = 1
         fs = New System.IO.FileStream(NetPath & archivefile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
-        endi = CInt(Val(fs.Length) / ln)
+        endi = CInt(fs.Length / ln)
         readfile = New System.IO.StreamReader(fs, RecEncoding)
         tmptot = 0
         ReDim tmprec(ln)

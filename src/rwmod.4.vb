@@ -23,7 +23,7 @@ Partial Module rwmod
         Dim fst As System.IO.FileStream = New System.IO.FileStream(NetPath & dateMY & "-top" & Till & ".arc", System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, postopln)
         ' The record count is the file length divided by the fixed record length. A file with no
         ' whole records leaves the totals and toparay0 untouched.
-        TotRecords = Val(fst.Length) / postopln
+        TotRecords = fst.Length / postopln
         If TotRecords = 0 Then
             If Not (fst Is Nothing) Then
                 fst.Close()
@@ -244,7 +244,7 @@ lock:
 
         Dim fs As FileStream = New FileStream(NetPath & openname, FileMode.Open, FileAccess.Read, FileShare.ReadWrite, ln)
 
-        endi = Val(fs.Length) / ln
+        endi = fs.Length / ln
 
 
         Dim sr As StreamReader = New StreamReader(fs, RecEncoding)

@@ -36,7 +36,7 @@ Partial Module rwmod
         FileClose(2)
         endi = 1
         Dim vfile As New FileStream(NetPath & openname, System.IO.FileMode.Open, FileAccess.Read, FileShare.ReadWrite, ln)
-        filelen = Val(vfile.Length) / ln
+        filelen = vfile.Length / ln
         ' The arrays leave 500 spare slots past the loaded records; slot 0 is not filled by the
         ' load.
         Redim Part0(filelen + 500)

@@ -34,7 +34,7 @@ Partial Module rwmod
 
             ' The file is reopened for reading while other tills keep read and write access.
             fstream = New System.IO.FileStream(NetPath & openname, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite, ln)
-            endi = Val(fstream.Length) / ln
+            endi = fstream.Length / ln
             sreader = New System.IO.StreamReader(fstream, RecEncoding)
             ReDim DayTakeAy0(endi + 10)
             ReDim taxontype(8)
